@@ -31,7 +31,7 @@ Module ADMmain
                     If Not CheckForArg(arszArguments, eArgs.OTHER) Then
                         bDiff = CheckForArg(arszArguments, eArgs.DIFF)
                         oParse = New ParseFile(bDiff, CheckForArg(arszArguments, eArgs.ALL))
-                        oParse.ProcessFiles(arszArguments(0), GetOutFile(arszArguments), GetDiffFile(arszArguments), GetTitle(arszArguments))
+                        oParse.ProcessFiles(arszArguments(0).Trim, GetOutFile(arszArguments), GetDiffFile(arszArguments), GetTitle(arszArguments))
                     Else
                         Console.WriteLine("invalid parameter entered.")
                         Console.WriteLine(" ")
