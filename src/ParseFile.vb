@@ -851,6 +851,7 @@ Public Class ParseFile
         If Not bFound Then
             Console.WriteLine("didn't find string  " + SymbolicString)
             pLogWriter.WriteLine("didn't find string  " + SymbolicString)
+            szTemp = ""
         End If
 
         m_pADM1StrSearchFile.Flush()
@@ -910,6 +911,7 @@ Public Class ParseFile
         If Not bFound Then
             Console.WriteLine("didn't find string  " + SymbolicString)
             pLogWriter.WriteLine("didn't find string  " + SymbolicString)
+            szTemp = ""
         End If
 
         m_pADMDiffStrSearchFile.Flush()
