@@ -149,13 +149,19 @@ Public Class AdmXTests
     End Sub
 
     <Fact>
-    Public Sub RegistrySettingsAreJoinedWithComma()
+    Public Sub RegistrySettingsAreJoinedWithCommaAndClearedPerPolicy()
         Dim pPolicyData As New Policy.PolicyInfo()
         pPolicyData.SetClassName("user")
         pPolicyData.SetRegKey("Software\X")
         pPolicyData.AddRegSetting("A")
         pPolicyData.AddRegSetting("")
+        pPolicyData.AddRegType("REG_SZ")
         Assert.Equal("HKCU\Software\X!A, HKCU\Software\X", pPolicyData.GetRegSetting())
+        ' The next policy starts with no settings and no type of its own.
+        pPolicyData.ClearPolicyInfo()
+        pPolicyData.AddRegType("REG_DWORD")
+        Assert.Equal("", pPolicyData.GetRegSetting())
+        Assert.Equal("REG_DWORD", pPolicyData.GetRegType())
     End Sub
 
 #End Region

@@ -61,13 +61,14 @@ Namespace Policy
         ' =======================================================================
         Public Sub ClearPolicyInfo()
 
-            ' Only the per-policy fields are reset. Class name, node path, registry key and type
-            ' are kept, so a policy inherits the CLASS, the open CATEGORY path and the last
-            ' KEYNAME seen before it.
+            ' Only the per-policy fields are reset. Class name, node path and registry key are
+            ' kept, so a policy inherits the CLASS, the open CATEGORY path and the last KEYNAME
+            ' seen before it.
             m_szPolicyName = ""
             m_szSupportedOn = ""
             m_szExplain = ""
             m_szRegSetting = ""
+            m_szRegType = ""
             m_szPolicyFullName = ""
 
         End Sub
