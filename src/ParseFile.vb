@@ -544,11 +544,11 @@ Public Class ParseFile
                 Exit Do
             End If
 
-            ' The test ignores case and checks containment: any POLICY line whose text includes
-            ' the name counts as a match.
+            ' The test ignores case: a POLICY line matches when the name after the keyword,
+            ' without its "!!", equals the name.
             szPolicyString = UCase(szText)
             ' see if matching pattern name
-            If (InStr(1, szPolicyString, POLICYKEY) <> NOTINSTRING And InStr(1, szPolicyString, UCase(pPolicyData.GetPolicyName)) <> NOTINSTRING) Then
+            If (InStr(1, szPolicyString, POLICYKEY) <> NOTINSTRING And String.Compare(ExtractData(szPolicyString, POLICYKEY).Replace(SYMBOLIC, ""), pPolicyData.GetPolicyName, bCaseInsensitive) = 0) Then
                 ' found matching policy, stop searching
                 FindPolicyName = True
                 Exit Do

@@ -117,6 +117,9 @@ Public Class AdmXTests
                       "Renamed policies for Files " + vbTab + "a.adm" + vbTab + "b.adm",
                       vbTab + "Turn off one" + vbTab + "Turn off one renamed",
                       vbTab + "Two thing" + vbTab, ""}, RunAdmX("a.adm /diff:b.adm"))
+        ' A name that is only part of a policy name in the other file is still missing.
+        File.WriteAllText(Path.Combine(m_szDir, "c.adm"), "CLASS MACHINE" + vbLf + "KEYNAME ""K""" + vbLf + "POLICY !!PolOn" + vbLf + "END POLICY" + vbLf)
+        Assert.Contains("MACHINE" + vbTab + "Administrative Templates" + vbTab + "PolOn" + vbTab + vbTab + "HKLM\K" + vbTab, RunAdmX("c.adm /diff:a.adm"))
     End Sub
 
     <Fact>
