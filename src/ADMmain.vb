@@ -132,10 +132,10 @@ Module ADMmain
                 Else
                     For i = 1 To arszArgumentList.GetUpperBound(0)
 
-                        ' An argument is unknown only if it contains none of the option keywords
-                        ' and is not blank, ">" or "|". Blank pieces come from text such as "a.adm
-                        ' /all".
-                        If InStr(1, LCase(arszArgumentList(i)), "output:") = 0 And InStr(1, LCase(arszArgumentList(i)), "all") = 0 And InStr(1, LCase(arszArgumentList(i)), "title:") = 0 And InStr(1, LCase(arszArgumentList(i)), "diff:") = 0 And arszArgumentList(i).Trim <> "" And arszArgumentList(i).Trim <> ">" And arszArgumentList(i).Trim <> "|" Then
+                        ' An argument is unknown only if it is not "all", contains none of the other
+                        ' option keywords and is not blank, ">" or "|". Blank pieces come from text
+                        ' such as "a.adm /all".
+                        If InStr(1, LCase(arszArgumentList(i)), "output:") = 0 And String.Compare(arszArgumentList(i).Trim, "all", True) <> 0 And InStr(1, LCase(arszArgumentList(i)), "title:") = 0 And InStr(1, LCase(arszArgumentList(i)), "diff:") = 0 And arszArgumentList(i).Trim <> "" And arszArgumentList(i).Trim <> ">" And arszArgumentList(i).Trim <> "|" Then
                             bResult = True
                             Exit For
                         End If
