@@ -267,6 +267,7 @@ Public Class ParseFile
         If szOutputTempIn <> WRITETOCONSOLE Then
             If Not CreateTextOutputFile(szOutputFileName) Then
                 pLogWriter.WriteLine("error - cannot create output file")
+                pLogWriter.Close()
                 Return
             End If
         End If
@@ -357,6 +358,7 @@ Public Class ParseFile
             End If  ' STRINGS stop loop
 
         Loop
+        pReadFile.Close()
 
 
     End Sub ' ParseADMFile
@@ -424,6 +426,7 @@ Public Class ParseFile
 
             End If  ' end of policy section stuff
         Loop
+        pReadFile.Close()
 
 
     End Sub ' DiffADMFile
@@ -510,6 +513,7 @@ Public Class ParseFile
 
 
         Loop ' line by line
+        pReadFile.Close()
 
 
     End Sub ' CheckPolRename
@@ -558,6 +562,7 @@ Public Class ParseFile
 
         m_pADMDiffStrSearchFile.Flush()
         m_pADMDiffStrSearchFile.Close()
+        m_pADMDiffFile.Close()
 
     End Function ' FindPolicyName
 
@@ -803,6 +808,8 @@ Public Class ParseFile
 
         Dim bFound As Boolean = False
         Dim szTemp As String
+        Dim pLookupFile As System.IO.FileStream = Nothing
+        Dim pLookupReader As System.IO.StreamReader = Nothing
 
         If (SymbolicString = "" Or SymbolicString = Nothing) Then
             StrFromADM = ""
@@ -812,10 +819,10 @@ Public Class ParseFile
         ' Explicit bug fix 5, 
         ' Need to start at beginning of file to search for strings
         ' moved Open statements from main loop for each policy end
-        OpenADMFile(szADMFileName, m_pADM1StrSearchFile, m_pADM1StrSearcher)
+        OpenADMFile(szADMFileName, pLookupFile, pLookupReader)
 
         ' Every lookup scans a freshly opened file from the top, and the whole file is searched,
-        ' not just the strings section. The stream is closed again at the end of the call.
+        ' not just the strings section. Both streams are closed again at the end of the call.
         Do While m_pADM1StrSearcher.Peek <> -1 ' not end of file
 
             szTemp = m_pADM1StrSearcher.ReadLine
@@ -856,6 +863,7 @@ Public Class ParseFile
 
         m_pADM1StrSearchFile.Flush()
         m_pADM1StrSearchFile.Close()
+        pLookupFile.Close()
 
         StrFromADM = szTemp
 
@@ -916,6 +924,7 @@ Public Class ParseFile
 
         m_pADMDiffStrSearchFile.Flush()
         m_pADMDiffStrSearchFile.Close()
+        m_pADMDiffFile.Close()
 
         StrFromDiff = szTemp
 
