@@ -326,7 +326,7 @@ Public Class ParseFile
             pWriter.WriteLine(GetHeaderInfo())
         End If
 
-        Do While pReader.Peek <> -1 ' not end of file
+        Do While pReader.Peek <> EOF ' not end of file
 
             ' read one row
             szText = pReader.ReadLine
@@ -398,7 +398,7 @@ Public Class ParseFile
             pWriter.WriteLine(GetHeaderInfo())
         End If
 
-        Do While pReader.Peek <> -1 ' not end of file
+        Do While pReader.Peek <> EOF ' not end of file
             szText = pReader.ReadLine
             ParseRow(szText, pPolicyData, eGetData)
             ' on end of policy section analyze the data, quit if reach the string section
@@ -467,7 +467,7 @@ Public Class ParseFile
         ' -------------------------------------------------------
         'Read from file until reach [strings] section
         ' -------------------------------------------------------
-        Do While pReader.Peek <> -1 ' not end of file
+        Do While pReader.Peek <> EOF ' not end of file
 
             szText = pReader.ReadLine
 
@@ -539,7 +539,7 @@ Public Class ParseFile
         OpenADMDiffFile(szFileName)
 
 
-        Do While m_pADMDiffStrSearcher.Peek <> -1 ' not end of file
+        Do While m_pADMDiffStrSearcher.Peek <> EOF ' not end of file
 
             szText = m_pADMDiffStrSearcher.ReadLine
             iCommentStart = InStr(1, szText, STRINGSECTION)
@@ -823,7 +823,7 @@ Public Class ParseFile
 
         ' Every lookup scans a freshly opened file from the top, and the whole file is searched,
         ' not just the strings section. Both streams are closed again at the end of the call.
-        Do While m_pADM1StrSearcher.Peek <> -1 ' not end of file
+        Do While m_pADM1StrSearcher.Peek <> EOF ' not end of file
 
             szTemp = m_pADM1StrSearcher.ReadLine
             ' string operations have to be done
@@ -836,7 +836,7 @@ Public Class ParseFile
             ' look for the policy string.  
             ' requires start of string to match with a space or = after it 
             ' to avoid problems with symbolic names that differ after name
-            If (szLowerTemp.StartsWith(LCase(SymbolicString) + " ") And (iEqualLoc <> 0)) _
+            If (szLowerTemp.StartsWith(LCase(SymbolicString) + " ") And (iEqualLoc <> NOTINSTRING)) _
                    Or (szLowerTemp.StartsWith(LCase(SymbolicString) + "=")) _
                Then
                 ' InStr gives a 1-based position, so removing that many characters drops
@@ -887,7 +887,7 @@ Public Class ParseFile
         ' this reopens from the start on every call.
         OpenADMDiffFile(szDiffName)
 
-        Do While m_pADMDiffStrSearcher.Peek <> -1 ' not end of file
+        Do While m_pADMDiffStrSearcher.Peek <> EOF ' not end of file
 
             szTemp = m_pADMDiffStrSearcher.ReadLine
             ' string operations have to be done
@@ -900,7 +900,7 @@ Public Class ParseFile
             ' look for the policy string.  
             ' requires start of string to match with a space or = after it 
             ' to avoid problems with symbolic names that differ after name
-            If (szLowerTemp.StartsWith(LCase(SymbolicString) + " ") And (iEqualLoc <> 0)) _
+            If (szLowerTemp.StartsWith(LCase(SymbolicString) + " ") And (iEqualLoc <> NOTINSTRING)) _
                     Or (szLowerTemp.StartsWith(LCase(SymbolicString) + "=")) _
                 Then
 
