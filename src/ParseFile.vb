@@ -458,10 +458,10 @@ Public Class ParseFile
         ' output a header
         If szOutputFileName = WRITETOCONSOLE Then
             Console.WriteLine("")
-            Console.WriteLine("Renamed policies for Files " + vbTab + szADMTemp + vbTab + szADMDiffTemp)
+            Console.WriteLine(cszRenameHdr + vbTab + szADMTemp + vbTab + szADMDiffTemp)
         Else
             pWriter.WriteLine("")
-            pWriter.WriteLine("Renamed policies for Files " + vbTab + szADMTemp + vbTab + szADMDiffTemp)
+            pWriter.WriteLine(cszRenameHdr + vbTab + szADMTemp + vbTab + szADMDiffTemp)
         End If
 
         ' -------------------------------------------------------
