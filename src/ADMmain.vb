@@ -218,15 +218,15 @@ Module ADMmain
 
     Public Function GetCommandLineArgs() As String()
         Dim strSeparator As String = "/"
-        Dim represult As String
+        Dim strCommandLine As String
         Dim arszArguments As String()
 
         ' Command() returns the raw text after the program name. Splitting on "/" leaves the input
         ' file as element 0 and each option without its slash. For example, "a.adm /all
         ' /output:x.txt" gives "a.adm ", "all ", "output:x.txt".
-        represult = Command()
+        strCommandLine = Command()
 
-        arszArguments = represult.Split(strSeparator.ToCharArray())
+        arszArguments = strCommandLine.Split(strSeparator.ToCharArray())
         Return arszArguments
 
     End Function 'GetCommandLineArgs

@@ -525,7 +525,7 @@ Public Class ParseFile
     Private Function FindPolicyName(ByVal pPolicyData As PolicyInfo, ByVal szFileName As String) As Boolean
         Dim szText As String
         Dim szPolicyString As String
-        Dim iCommentStart As Integer
+        Dim iStringsStart As Integer
 
         FindPolicyName = False ' fail
 
@@ -542,9 +542,9 @@ Public Class ParseFile
         Do While m_pADMDiffStrSearcher.Peek <> EOF ' not end of file
 
             szText = m_pADMDiffStrSearcher.ReadLine
-            iCommentStart = InStr(1, szText, STRINGSECTION)
+            iStringsStart = InStr(1, szText, STRINGSECTION)
             ' See if got to strings section, then give up if yes
-            If iCommentStart Then ' reached [strings] section, so give up
+            If iStringsStart Then ' reached [strings] section, so give up
                 Exit Do
             End If
 
